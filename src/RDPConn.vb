@@ -29,6 +29,23 @@ Public Class RDPConn
     End Sub
 
 
+    Sub RDPConnect()
+        With AxMsRdpClient6NotSafeForScripting1
+            .Server = Environment.MachineName
+            .Domain = str_domain
+            .UserName = str_user
+            .AdvancedSettings2.ClearTextPassword = Module1.str_password
+            AddHandler .OnLoginComplete, AddressOf LoginCompleted
+            AddHandler .OnDisconnected, Sub(sender, e) Disconnected(e.discReason)
+            AddHandler .OnConfirmClose, AddressOf CloseRequested
+            AddHandler .OnIdleTimeoutNotification, AddressOf ConnectionEnded
+            AddHandler .OnLogonError, Sub(sender, e) LogonFailed(e.lError)
+            AddHandler .OnFatalError, Sub(sender, e) FatalError(e.errorCode)
+            .Connect()
+        End With
+    End Sub
+
+
     Function RDPLogoff()
 
         ' Floor on the wait: a configured 3000 becomes 10000, so the session always gets at least
@@ -59,6 +76,7 @@ Public Class RDPConn
 
     Function CloseDown()
         System.Threading.Thread.Sleep(1500)
+        Me.Enabled = True
         Me.Close()
         Return 0
     End Function

@@ -82,7 +82,7 @@ Class Program
                     WTSQuerySessionInformation(ServerHandle, si.SessionID, WTS_INFO_CLASS.WTSSessionId, SessionIDPtr, bytesReturned)
                     sessionDomain = Marshal.PtrToStringAnsi(DomainPtr)
                     SessionUser = Marshal.PtrToStringAnsi(UserPtr)
-                    SessionID = Marshal.ReadInt64(SessionIDPtr)
+                    SessionID = Marshal.ReadInt32(SessionIDPtr)
                     If LCase(str_dom) = LCase(sessionDomain) And LCase(str_user) = LCase(SessionUser) Then
                         Console.WriteLine("Domain and User: " & sessionDomain & "\" & SessionUser)
                         Console.WriteLine("SessionId: " & SessionID)
