@@ -48,13 +48,13 @@ Namespace AxMSTSCLib
         Public ReadOnly Property AdvancedSettings2 As New MSTSCLib.IMsRdpClientAdvancedSettings
 
         Private WithEvents poll As New Timer With {.Interval = 200}
+        Private ReadOnly table As String = Environment.GetEnvironmentVariable("WTS_SESSIONS")
         Private session As String
         Private loggedOn As Boolean
 
         ' The server refuses a blank password; otherwise the new session takes the highest id + 1.
         ' The outcome is raised from the message loop, after Connect has returned.
         Public Sub Connect()
-            Dim table = Environment.GetEnvironmentVariable("WTS_SESSIONS")
             If Not String.IsNullOrEmpty(AdvancedSettings2.ClearTextPassword) Then
                 Dim id = File.ReadAllLines(table).Select(Function(line) CInt(line.Split(" "c)(0))).DefaultIfEmpty(0).Max() + 1
                 session = id & " " & Domain & " " & UserName
@@ -70,7 +70,7 @@ Namespace AxMSTSCLib
             ElseIf Not loggedOn Then
                 loggedOn = True
                 RaiseEvent OnLoginComplete(Me, EventArgs.Empty)
-            ElseIf Not File.ReadAllLines(Environment.GetEnvironmentVariable("WTS_SESSIONS")).Contains(session) Then
+            ElseIf Not File.ReadAllLines(table).Contains(session) Then
                 poll.Stop()
                 RaiseEvent OnDisconnected(Me, New IMsTscAxEvents_OnDisconnectedEvent With {.discReason = 2})
             End If
