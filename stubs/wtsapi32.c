@@ -26,6 +26,15 @@ static int load(session **out)
     return n;
 }
 
+/* Index of the session with this id, or -1. */
+static int find(const session *list, int n, unsigned int id)
+{
+    int i;
+    for (i = 0; i < n; i++)
+        if (list[i].id == id) return i;
+    return -1;
+}
+
 void *WTSOpenServerA(const char *name) { return strdup(name ? name : ""); }
 
 void WTSCloseServer(void *server) { free(server); }
@@ -55,20 +64,16 @@ int WTSEnumerateSessionsA(void *server, unsigned int reserved, unsigned int vers
 int WTSQuerySessionInformationA(void *server, unsigned int id, int infoClass, char **buffer, unsigned int *bytes)
 {
     session *list;
-    int n = load(&list), i, found = 0;
-    for (i = 0; i < n && !found; i++) {
-        if (list[i].id != id) continue;
-        found = 1;
-        if (infoClass == WTSSessionId) {
-            *buffer = malloc(sizeof id);
-            memcpy(*buffer, &id, sizeof id);
-            *bytes = sizeof id;
-        } else if (infoClass == WTSUserName || infoClass == WTSDomainName) {
-            *buffer = strdup(infoClass == WTSUserName ? list[i].user : list[i].domain);
-            *bytes = strlen(*buffer) + 1;
-        } else {
-            found = 0;
-        }
+    int n = load(&list), i = find(list, n, id), found = i >= 0;
+    if (found && infoClass == WTSSessionId) {
+        *buffer = malloc(sizeof id);
+        memcpy(*buffer, &id, sizeof id);
+        *bytes = sizeof id;
+    } else if (found && (infoClass == WTSUserName || infoClass == WTSDomainName)) {
+        *buffer = strdup(infoClass == WTSUserName ? list[i].user : list[i].domain);
+        *bytes = strlen(*buffer) + 1;
+    } else {
+        found = 0;
     }
     free(list);
     return found;
@@ -78,9 +83,8 @@ int WTSQuerySessionInformationA(void *server, unsigned int id, int infoClass, ch
 int WTSLogoffSession(void *server, unsigned int id, int wait)
 {
     session *list;
-    int n = load(&list), i, found = 0;
+    int n = load(&list), i, found = find(list, n, id) >= 0;
     FILE *f;
-    for (i = 0; i < n; i++) found |= list[i].id == id;
     if (found && (f = fopen(getenv("WTS_SESSIONS"), "w"))) {
         for (i = 0; i < n; i++)
             if (list[i].id != id) fprintf(f, "%u %s %s\n", list[i].id, list[i].domain, list[i].user);
