@@ -49,7 +49,7 @@ Class Program
 
     ''' <summary>
     ''' Logs off the first session whose domain and user match case-insensitively and returns its ID
-    ''' as a string. Returns Nothing if nothing matches or enumeration fails.
+    ''' as a string. Returns Nothing if nothing matches, enumeration fails or the logoff fails.
     ''' </summary>
     Public Shared Function ListUsers(ByVal ServerName As String, ByVal str_dom As String, ByVal str_user As String)
         Dim result As Object = Nothing
@@ -83,6 +83,9 @@ Class Program
                     sessionDomain = Marshal.PtrToStringAnsi(DomainPtr)
                     SessionUser = Marshal.PtrToStringAnsi(UserPtr)
                     SessionID = Marshal.ReadInt32(SessionIDPtr)
+                    WTSFreeMemory(UserPtr)
+                    WTSFreeMemory(DomainPtr)
+                    WTSFreeMemory(SessionIDPtr)
                     If LCase(str_dom) = LCase(sessionDomain) And LCase(str_user) = LCase(SessionUser) Then
                         Console.WriteLine("Domain and User: " & sessionDomain & "\" & SessionUser)
                         Console.WriteLine("SessionId: " & SessionID)
@@ -90,12 +93,10 @@ Class Program
                         result = SessionID
                         Exit For
                     End If
-                    WTSFreeMemory(UserPtr)
-                    WTSFreeMemory(DomainPtr)
 
                 Next
                 ' bWait True makes the call return only after the logoff finishes.
-                If result IsNot Nothing Then WTSLogoffSession(ServerHandle, SessionID, True)
+                If result IsNot Nothing AndAlso WTSLogoffSession(ServerHandle, SessionID, True) = 0 Then result = Nothing
                 ' The array from WTSEnumerateSessions must be released with WTSFreeMemory.
                 WTSFreeMemory(SessionInfoPtr)
 
