@@ -59,7 +59,7 @@ Class Program
             Dim SessionInfoPtr As IntPtr = IntPtr.Zero
             Dim UserPtr As IntPtr = IntPtr.Zero
             Dim DomainPtr As IntPtr = IntPtr.Zero
-            Dim SessionIDPtr As Int64 = 0
+            Dim SessionIDPtr As IntPtr = IntPtr.Zero
             Dim sessionCount As Integer = 0
             ' The API requires Reserved 0 and Version 1. A nonzero return means success.
             Dim retval As Integer = WTSEnumerateSessions(ServerHandle, 0, 1, SessionInfoPtr, sessionCount)
