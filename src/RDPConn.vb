@@ -8,12 +8,11 @@ Imports System.Security.Cryptography
 Public Class RDPConn
 
     Private Declare Sub DisableProcessWindowsGhosting Lib "user32.dll" ()
-    Dim locuser As String = Module1.locuser
     Dim timeout As Integer = Module1.RDPTimeoutInMS
     Dim sec As MSTSCLib.MsRdpClient6NotSafeForScripting
     Dim ByteConverter As New System.Text.UnicodeEncoding()
     Dim str_domain = Module1.str_domain
-    Dim str_user = locuser
+    Dim str_user = Module1.locuser
     Dim status As Integer = 0
 
 
@@ -65,7 +64,7 @@ Public Class RDPConn
 
     Function SessLogOut()
 
-        status = EnumerateRDUsers.Program.ListUsers(Environment.MachineName.ToString, str_domain, str_user)
+        status = EnumerateRDUsers.Program.ListUsers(Environment.MachineName, str_domain, str_user)
         ' ListUsers returns Nothing when no session matches, which becomes 0 here. Otherwise it
         ' returns the matched session ID.
         If Not status = 0 Then Logit("RDPConn: " & "Successfully logged off " & str_domain & "\" & str_user & " Return Code: " & status) Else Logit("RDPConn: " & "Log off failed for " & str_domain & "\" & str_user & " Error Code: " & status)
