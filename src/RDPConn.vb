@@ -65,8 +65,8 @@ Public Class RDPConn
     Function SessLogOut()
 
         status = EnumerateRDUsers.Program.ListUsers(Environment.MachineName, str_domain, str_user)
-        ' ListUsers returns Nothing when no session matches, which becomes 0 here. Otherwise it
-        ' returns the matched session ID.
+        ' ListUsers returns Nothing when no session matches or its logoff fails, which becomes 0
+        ' here. Otherwise it returns the logged-off session ID.
         If Not status = 0 Then Logit("RDPConn: " & "Successfully logged off " & str_domain & "\" & str_user & " Return Code: " & status) Else Logit("RDPConn: " & "Log off failed for " & str_domain & "\" & str_user & " Error Code: " & status)
 
 
